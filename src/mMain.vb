@@ -69,7 +69,7 @@ Module mMain
             ' Entries marked with ".PASSWORD" are rewritten in place; if the password is cancelled
             ' or wrong the marker stays, the entry names no file, and the merge skips it.
             If InStr(UCase(strFile), ".PASSWORD") > 0 Then
-                strPwdProtFiles = Replace(UCase(strFile), ".PASSWORD", "")
+                strPwdProtFiles = Replace(strFile, ".PASSWORD", "", Compare:=CompareMethod.Text)
                 If My.Computer.FileSystem.FileExists(strPwdProtFiles) Then
                     If oMerge.TryPasswordProtectedPDF(strPwdProtFiles) = False Then
                         strInputPassword = InputBox("File '" + My.Computer.FileSystem.GetName(strPwdProtFiles) + "' requires a password to open. Please enter here!", "Enter Password")
@@ -105,7 +105,7 @@ Module mMain
 
         If ifSuccessful Then
             If boolPrint Then
-                Dim strProgramPath As String = fncClearEndSlash(Application.StartupPath) + "\" + DOCUMENTPROCESSOR
+                Dim strProgramPath As String = fncClearEndSlash(Application.StartupPath) + IO.Path.DirectorySeparatorChar + DOCUMENTPROCESSOR
 
                 ' Without the exporter beside this executable the merge still counts as done and
                 ' nothing is printed.
@@ -309,7 +309,7 @@ outofLoop:
                         ' MoveFile does not overwrite, so the old document must be gone before the
                         ' temp file takes its name; it goes to the recycle bin rather than being
                         ' deleted outright.
-                        My.Computer.FileSystem.DeleteFile(outputPath, Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.SendToRecycleBin)
+                        Microsoft.VisualBasic.FileIO.FileSystem.DeleteFile(outputPath, Microsoft.VisualBasic.FileIO.UIOption.OnlyErrorDialogs, Microsoft.VisualBasic.FileIO.RecycleOption.SendToRecycleBin)
                     Else
                         'add random number into the file name
                         outputPath = Left(outputPath, Len(outputPath) - 4)
