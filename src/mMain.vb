@@ -40,11 +40,11 @@ Module mMain
 
         ' From here to the end of Main, runtime errors are skipped instead of reaching ProcError.
         On Error Resume Next
-        If UBound(strArr) >= 4 Then
+        If UBound(strArr) >= 3 Then
             boolClickPrint = CBool(strArr(3))
         End If
 
-        If UBound(strArr) >= 5 Then
+        If UBound(strArr) >= 4 Then
             On Error Resume Next
             lngPreviewTime = CInt(strArr(4))
             Err.Clear()
@@ -393,9 +393,9 @@ ProcOut:
 
         Exit Sub
 ProcError:
-        ' The error is shown and the sub returns normally, so the caller goes on with the next
-        ' file and the rest of this file's pages are dropped.
+        ' The error is shown, then raised again so that the caller stops and keeps its files.
         MsgBox(Err.Number & vbCrLf & Err.Description & vbCrLf & vbCrLf & "Line Number:" & Erl() & vbCrLf & "In Function: AddPDFFile")
+        Err.Raise(Err.Number, , Err.Description)
     End Sub
 
     Public Function MergePdfFiles(ByVal pdfFiles As String(), ByVal outputPath As String) As Boolean
@@ -423,11 +423,19 @@ ProcError:
 
         tmpCounter = pdfFiles.Length
 
-        ' With one entry or none nothing is written and False is returned, but the loop below
-        ' still deletes the inputs.
+        ' With one entry or none nothing is written, False is returned and the inputs stay.
         If tmpCounter > 1 Then  'we require more than one file to perform a merge
+            ' Leading entries that name no file are skipped as later ones are; the last one is
+            ' opened all the same.
+            While tmplCounter < tmpCounter - 1 And Not My.Computer.FileSystem.FileExists(pdfFiles(tmplCounter)) And InStr(pdfFiles(tmplCounter), "|") = 0
+                tmplCounter += 1
+            End While
             fileName = pdfFiles(tmplCounter)
-            reader = New PdfReader(fileName)
+            If Not My.Computer.FileSystem.FileExists(fileName) And InStr(fileName, "|") > 0 Then
+                reader = New PdfReader(Split(fileName, "|")(0), encoding.GetBytes(Split(fileName, "|")(1)))
+            Else
+                reader = New PdfReader(fileName)
+            End If
             n = reader.NumberOfPages
 
             ' step 1: creation of a document-object
@@ -503,6 +511,7 @@ ProcError:
             ifSuccesful = True
         End If
 
+        If Not ifSuccesful Then Return ifSuccesful
         For Each fileName In pdfFiles
             'accepted file paths: absolute file path or file path converted with friendly command - [WS] for any white spaces
             On Error Resume Next

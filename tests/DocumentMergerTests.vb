@@ -5,6 +5,8 @@ Public Class DocumentMergerTests
 
     Private ReadOnly strDir As String = Path.Combine(Path.GetTempPath(), Path.GetRandomFileName())
     Private ReadOnly strExeDir As String = AppDomain.CurrentDomain.BaseDirectory
+    ' Set by a test that expects message boxes: Run presses Return on them with xdotool.
+    Private boolConfirm As Boolean = False
 
     Public Sub New()
         Directory.CreateDirectory(strDir)
@@ -14,15 +16,16 @@ Public Class DocumentMergerTests
         Directory.Delete(strDir, True)
     End Sub
 
-    Private Function MakePdf(ByVal strName As String, ByVal widths As Integer(), Optional ByVal strPassword As String = "", Optional ByVal boolRotate As Boolean = False) As String
+    Private Function MakePdf(ByVal strName As String, ByVal widths As Integer(), Optional ByVal strPassword As String = "", Optional ByVal boolRotate As Boolean = False, Optional ByVal strOwnerPassword As String = "") As String
         Dim strPath As String = Path.Combine(strDir, strName)
         Dim document As New Document()
 
         Using stream As New FileStream(strPath, FileMode.Create)
             Dim writer As PdfWriter = PdfWriter.GetInstance(document, stream)
-            If strPassword <> "" Then
-                Dim bytePwd() As Byte = System.Text.Encoding.ASCII.GetBytes(strPassword)
-                writer.SetEncryption(bytePwd, bytePwd, PdfWriter.AllowPrinting, PdfWriter.ENCRYPTION_AES_128)
+            ' With an owner password alone the file opens without one, but its pages can't be copied.
+            If strPassword & strOwnerPassword <> "" Then
+                Dim encoding As System.Text.Encoding = System.Text.Encoding.ASCII
+                writer.SetEncryption(encoding.GetBytes(strPassword), encoding.GetBytes(strPassword & strOwnerPassword), PdfWriter.AllowPrinting, PdfWriter.ENCRYPTION_AES_128)
             End If
             For Each width In widths
                 ' A rotated page is stored 500 wide with /Rotate 90, and shown as wide as asked.
@@ -50,10 +53,12 @@ Public Class DocumentMergerTests
         Dim strArgs As String = """" & Path.Combine(strExeDir, "DocumentMerger.exe") & """ """ & Join(strFiles, vbCrLf) & """ " & Join(strParams, " ")
 
         Using oProcess As Process = Process.Start(New ProcessStartInfo("mono", strArgs) With {.UseShellExecute = False})
-            If Not oProcess.WaitForExit(100000) Then
-                oProcess.Kill()
-                Assert.Fail("DocumentMerger did not end; a message box may be open")
-            End If
+            For i = 1 To 100
+                If oProcess.WaitForExit(1000) Then Return
+                If boolConfirm Then Process.Start("xdotool", "search --onlyvisible --name ^DocumentMerger$ windowfocus --sync key Return").WaitForExit()
+            Next
+            oProcess.Kill()
+            Assert.Fail("DocumentMerger did not end; a message box may be open")
         End Using
     End Sub
 
@@ -85,6 +90,7 @@ Public Class DocumentMergerTests
 
         Run({MakePdf("a.pdf", {201})}, strOut, "False")
         Assert.False(File.Exists(strOut))
+        Assert.True(File.Exists(Path.Combine(strDir, "a.pdf")))
 
         Run({MakePdf("a.pdf", {201}), Path.Combine(strDir, "none.pdf"), MakePdf("b.pdf", {301})}, strOut, "False")
         Assert.Equal({201, 301}, Widths(strOut))
@@ -107,6 +113,10 @@ Public Class DocumentMergerTests
         Run({MakePdf("a.pdf", {201}), MakePdf("plain.pdf", {301}) & ".password", MakePdf("secret.pdf", {401}, "pw") & "|pw"}, strOut, "False")
 
         Assert.Equal({201, 301, 401}, Widths(strOut))
+
+        ' The first entries keep their marker (no such file) or hold a password.
+        Run({Path.Combine(strDir, "none.pdf.PASSWORD"), MakePdf("secret.pdf", {401}, "pw") & "|pw", MakePdf("a.pdf", {201})}, strOut, "False")
+        Assert.Equal({401, 201}, Widths(strOut))
     End Sub
 
     <Fact>
@@ -119,13 +129,24 @@ Public Class DocumentMergerTests
         Assert.Equal({101, 102, 201, 301}, Widths(strReport))
         Assert.False(File.Exists(strReport & "_LockToken"))
         Assert.All(strFiles, Sub(strFile) Assert.False(File.Exists(strFile)))
+
+        ' Four tokens: the append flag alone.
+        Run({MakePdf("c.pdf", {401})}, strReport, "False", "True")
+        Assert.Equal({101, 102, 201, 301, 401}, Widths(strReport))
+
+        ' A page that can't be copied stops the append after its message boxes; nothing is lost.
+        boolConfirm = True
+        strFiles = {MakePdf("d.pdf", {501}), MakePdf("locked.pdf", {601}, strOwnerPassword:="owner")}
+        Run(strFiles, strReport, "False", "True", "0")
+        Assert.Equal({101, 102, 201, 301, 401}, Widths(strReport))
+        Assert.All(strFiles, Sub(strFile) Assert.True(File.Exists(strFile)))
     End Sub
 
     <Fact>
     Public Sub AppendWithANewFileNumberWritesBesideTheOutput()
         Dim strReport As String = MakePdf("Report.pdf", {101, 102})
 
-        Run({MakePdf("a.pdf", {201}), MakePdf("b.pdf", {301})}, strReport, "False", "True", "7", "x")
+        Run({MakePdf("a.pdf", {201}), MakePdf("b.pdf", {301})}, strReport, "False", "True", "7")
 
         Assert.Equal({101, 102}, Widths(strReport))
         Assert.Equal({101, 102, 201, 301}, Widths(Assert.Single(Directory.GetFiles(strDir, "Report_*.pdf"))))
