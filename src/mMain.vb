@@ -12,17 +12,11 @@ Module mMain
     Sub Main()
         On Error GoTo ProcError
         Dim strLogPath As String = ""
-        Dim strSource As String = ""
         Dim strParam As String = ""
         Dim boolPrint As Boolean
         Dim boolClickPrint As Boolean
-        Dim lngPos As Long
 
-        Dim FileCoded As String = ""
         Dim lngPreviewTime As Integer = 0
-        Dim strPreviewPath As String = ""
-
-        lngPreviewTime = 0
         strParam = Command()
 
         If strParam = "" Then Exit Sub
@@ -60,7 +54,6 @@ Module mMain
         strFiles = Split(strLogPath, vbCrLf)
         Dim counter As Long = 0
         Dim strFile As String
-        Dim strPassword As String = ""
         Dim strInputPassword As String = ""
         Dim strPwdProtFiles As String
 
@@ -170,7 +163,6 @@ ProcError:
         ' Stays False on every early exit, including the lock timeout.
         Dim ifSuccesful As Boolean = False
         Dim tmpCounter As Integer = 0
-        Dim tmplCounter As Integer = 0
         Dim filecheck As Integer = 0
         Dim fileName As String = String.Empty
         Dim reader As PdfReader = Nothing
@@ -178,9 +170,6 @@ ProcError:
         Dim document As Document = Nothing
         Dim writer As PdfWriter = Nothing
         Dim cb As PdfContentByte = Nothing
-        Dim imported As PdfImportedPage = Nothing
-        Dim rotation As Integer = 0
-        Dim BoldFont As iTextSharp.text.Font = FontFactory.GetFont("Helvetica", 12, iTextSharp.text.Font.BOLD, iTextSharp.text.BaseColor.BLUE)
         Dim strLockFile As String = ""
 
         Dim boolLock As Boolean = False
@@ -328,13 +317,11 @@ outofLoop:
                 Err.Clear()
             End If
 
-            Dim ParentPath As String = ""
             ' Sources are deleted whether or not they were added; entries still in "path|password"
             ' form or carrying the marker name no file, so those stay on disk.
             For Each fileName In NewpdfFiles
                 'accepted file paths: absolute file path or file path converted with friendly command - [WS] for any white spaces
                 On Error Resume Next
-                ParentPath = My.Computer.FileSystem.GetParentPath(fileName)
                 My.Computer.FileSystem.DeleteFile(fileName)
                 Err.Clear()
             Next
@@ -413,7 +400,6 @@ ProcError:
         Dim cb As PdfContentByte = Nothing
         Dim imported As PdfImportedPage = Nothing
         Dim rotation As Integer = 0
-        Dim BoldFont As iTextSharp.text.Font = FontFactory.GetFont("Helvetica", 12, iTextSharp.text.Font.BOLD, iTextSharp.text.BaseColor.BLUE)
 
         'password settings
         Dim strTempPassword As String = ""
