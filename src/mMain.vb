@@ -11,12 +11,12 @@ Module mMain
     Private Const LOCK_FILE As String = "_LockToken"
     Sub Main()
         On Error GoTo ProcError
-        Dim strLogPath As String = ""
+        Dim strFileList As String = ""
         Dim strParam As String = ""
         Dim boolPrint As Boolean
-        Dim boolClickPrint As Boolean
+        Dim boolAppend As Boolean
 
-        Dim lngPreviewTime As Integer = 0
+        Dim intNewFile As Integer = 0
         strParam = Command()
 
         If strParam = "" Then Exit Sub
@@ -28,19 +28,19 @@ Module mMain
         Dim oMerge As New PdfManipulation2
 
         ' The first token is a list of PDF paths separated by CRLF; the second is the output path.
-        strLogPath = GetDecodeToFriendlyString(strArr(0))
+        strFileList = GetDecodeToFriendlyString(strArr(0))
         strParam = GetDecodeToFriendlyString(strArr(1))
         boolPrint = CBool(strArr(2))
 
         ' From here to the end of Main, runtime errors are skipped instead of reaching ProcError.
         On Error Resume Next
         If UBound(strArr) >= 3 Then
-            boolClickPrint = CBool(strArr(3))
+            boolAppend = CBool(strArr(3))
         End If
 
         If UBound(strArr) >= 4 Then
             On Error Resume Next
-            lngPreviewTime = CInt(strArr(4))
+            intNewFile = CInt(strArr(4))
             Err.Clear()
 
             On Error Resume Next
@@ -51,7 +51,7 @@ Module mMain
         Dim ifSuccessful As Boolean = False
 
         Dim strFiles As String()
-        strFiles = Split(strLogPath, vbCrLf)
+        strFiles = Split(strFileList, vbCrLf)
         Dim counter As Long = 0
         Dim strFile As String
         Dim strInputPassword As String = ""
@@ -86,11 +86,11 @@ Module mMain
             counter += 1
         Next
 
-        If boolClickPrint Then
+        If boolAppend Then
 
-            ' lngPreviewTime is passed as NewFile: 0 replaces the existing output, any other value
-            ' writes beside it under a new name.
-            ifSuccessful = AppendPdfFiles(strFiles, strParam, lngPreviewTime)
+            ' A new-file number of 0 replaces the existing output; any other value writes beside it
+            ' under a new name.
+            ifSuccessful = AppendPdfFiles(strFiles, strParam, intNewFile)
         Else
 
             ifSuccessful = MergePdfFiles(strFiles, strParam)
