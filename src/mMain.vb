@@ -256,10 +256,10 @@ outofLoop:
                 Dim strTempPassword As String = ""
                 Dim encoding As System.Text.Encoding = System.Text.Encoding.ASCII
                 Dim bytePwd() As Byte = Nothing
-                Dim tmpMergeMaster As Object
+                Dim strTmpFile As String()
 
                 'add the rest of files onto the above tmp pdf file.
-                Dim boolSuccessful As Boolean = filecheck
+                Dim boolSuccessful As Boolean
 
                 While filecheck < tmpCounter
                     boolSuccessful = True
@@ -267,9 +267,9 @@ outofLoop:
 
                     If Not My.Computer.FileSystem.FileExists(fileName) Then
                         If InStr(fileName, "|") > 0 Then
-                            tmpMergeMaster = Split(fileName, "|")
-                            fileName = tmpMergeMaster(0)
-                            strTempPassword = tmpMergeMaster(1)
+                            strTmpFile = Split(fileName, "|")
+                            fileName = strTmpFile(0)
+                            strTempPassword = strTmpFile(1)
                             bytePwd = encoding.GetBytes(strTempPassword)
                             reader = New PdfReader(fileName, bytePwd)
                         Else
@@ -337,15 +337,11 @@ ProcError:
     End Function
 
     Public Function GetRandom(ByVal Lowerbound As Long, ByVal Upperbound As Long)
-        Dim returnV As Object
-
         Randomize()
 
         ' Rnd() is below 1, so the result runs from Lowerbound to Upperbound - 1; for 100 and 999
         ' with Rnd() = 0.5 it gives Int(449.5 + 100) = 549.
-        returnV = Int((Upperbound - Lowerbound) * Rnd() + Lowerbound)
-
-        Return returnV
+        Return Int((Upperbound - Lowerbound) * Rnd() + Lowerbound)
     End Function
 
     Public Sub AddPDFFile(ByRef pdfDoc As Document, ByRef reader As PdfReader, ByRef writer As PdfWriter, ByRef cb As PdfContentByte, ByVal pageCount As Integer)
