@@ -387,7 +387,7 @@ ProcError:
         Dim ifSuccesful As Boolean = False
         Dim tmpCounter As Integer = 0
         Dim tmplCounter As Integer = 0
-        Dim filecheck As Integer = 0
+        Dim int_page As Integer = 0
         Dim fileName As String = String.Empty
         Dim reader As PdfReader = Nothing
         Dim n As Integer = 0
@@ -439,20 +439,19 @@ ProcError:
 
             cb = writer.DirectContent
             While tmplCounter < tmpCounter
-                ' filecheck is reused here as the 1-based page number of the current reader.
-                filecheck = 0
-                While filecheck < n
-                    filecheck += 1
+                int_page = 0
+                While int_page < n
+                    int_page += 1
 
-                    document.SetPageSize(reader.GetPageSizeWithRotation(filecheck))
+                    document.SetPageSize(reader.GetPageSizeWithRotation(int_page))
                     document.NewPage()
-                    imported = writer.GetImportedPage(reader, filecheck)
-                    rotation = reader.GetPageRotation(filecheck)
+                    imported = writer.GetImportedPage(reader, int_page)
+                    rotation = reader.GetPageRotation(int_page)
 
                     If rotation = 90 Then
-                        cb.AddTemplate(imported, 0, -1.0F, 1.0F, 0, 0, reader.GetPageSizeWithRotation(filecheck).Height)
+                        cb.AddTemplate(imported, 0, -1.0F, 1.0F, 0, 0, reader.GetPageSizeWithRotation(int_page).Height)
                     ElseIf rotation = 270 Then
-                        cb.AddTemplate(imported, 0, 1.0F, -1.0F, 0, reader.GetPageSizeWithRotation(filecheck).Width + 60, -30)
+                        cb.AddTemplate(imported, 0, 1.0F, -1.0F, 0, reader.GetPageSizeWithRotation(int_page).Width + 60, -30)
                     Else
                         cb.AddTemplate(imported, 1.0F, 0, 0, 1.0F, 0, 0)
                     End If
